@@ -1,5 +1,5 @@
-Imports BELNOVIK.Core.DomainModel
-Imports BELNOVIK.Core.Data
+Imports ITSC.Core.DomainModel
+Imports ITSC.Core.Data
 Imports System.Runtime.Serialization
 
 ''' <summary>

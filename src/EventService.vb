@@ -40,7 +40,7 @@ Public Class EventService
     Public Function GetByDate(ByVal startDate As DateTime, ByVal endDate As DateTime) As IList(Of TodayDrabezoEvent) Implements IEventService.GetByDate
         Dim seminarevents As IEnumerable(Of TodayDrabezoEvent) = Nothing
 
-        seminarevents = m_seminarevents.GetByDate(startDate, endDate)
+        seminarevents = New TodayDrabezoEventCollection(m_seminarevents.GetByDate(startDate, endDate))
         If seminarevents Is Nothing Then Return New List(Of TodayDrabezoEvent)
         Return seminarevents.OrderBy(Function(o) o.startDate).ToList()
     End Function

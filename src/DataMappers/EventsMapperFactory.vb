@@ -1,4 +1,4 @@
-Imports BELNOVIK.Core.Data.Mappers
+Imports ITSC.Core.Data.Mappers
 Imports GARROLIX.Events.Seminars
 Imports GARROLIX.Events.Seminars.DataMappers
 
