@@ -20,7 +20,7 @@ Public MustInherit Class TodayDrabezoEvent
     <DataMember(Name:="startDate")> Private m_startDate As Date
     <DataMember(Name:="endDate")> Private m_endDate As Date
 
-    ' Not a DataMember here: each subclass marks its own id override.
+    <DataMember()>
     Public Overridable Property id() As String
         Get
             Return m_id
