@@ -36,7 +36,7 @@ Namespace Data
             Return param
         End Function
 
-        Public Function CreateParameter(name As String, value As Object, type As DbType) As IDbDataParameter
+        Public Overridable Function CreateParameter(name As String, value As Object, type As DbType) As IDbDataParameter
             Dim param As IDbDataParameter = CreateParameter(name, value)
             param.DbType = type
             Return param
@@ -91,5 +91,12 @@ Namespace Data
         Public Sub New(connection As IDbConnection)
             MyBase.New(connection)
         End Sub
+
+        ''' <summary>SqlParameter takes DbType.Time for datetime; SQL Server's time type is meant.</summary>
+        Public Overrides Function CreateParameter(name As String, value As Object, type As DbType) As IDbDataParameter
+            Dim param As IDbDataParameter = MyBase.CreateParameter(name, value, type)
+            If type = DbType.Time Then DirectCast(param, SqlClient.SqlParameter).SqlDbType = SqlDbType.Time
+            Return param
+        End Function
     End Class
 End Namespace
