@@ -51,6 +51,11 @@ Public Class ModelTests
     End Sub
 
     <Fact>
+    Public Sub SeminarVEventIsACalendarEvent()
+        Assert.IsAssignableFrom(Of Ical.Net.Event)(New SeminarVEvent(New SeminarEvent With {.EventID = 30}))
+    End Sub
+
+    <Fact>
     Public Sub ConnectionStringComesFromTheConfigFileOrIsAskedFor()
         Assert.Contains("127.0.0.1,14330", Data.DB.EventsConnectionString())
         Dim setup As New AppDomainSetup With {.ApplicationBase = AppDomain.CurrentDomain.BaseDirectory, .ConfigurationFile = "none.config"}
