@@ -33,6 +33,7 @@ install() {
 build() {
     dotnet build -nologo -v q stubs/SqlServer -c Release
     dotnet build -nologo -v q tests
+    dotnet build -nologo -v q stubs/MonoWebHttp   # into src/bin: the site's fix for Mono's WCF webHttp
 }
 
 wait_port() {
