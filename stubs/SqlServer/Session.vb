@@ -19,7 +19,6 @@ Public Class Session
     Private ReadOnly tds As TdsStream
     Private ReadOnly pg As NpgsqlConnection
     Private Shared ReadOnly Day0 As New DateTime(1, 1, 1)
-    Private txId As Long
     Private Shared ReadOnly trace As Boolean = Environment.GetEnvironmentVariable("SQLSTANDIN_TRACE") IsNot Nothing
 
     Private Sub New(client As TcpClient, pgConn As String)
@@ -52,17 +51,12 @@ Public Class Session
             msg = tds.Read(type, status)
             If msg Is Nothing Then Return
             If trace Then Console.Error.WriteLine($"{DateTime.Now:HH:mm:ss.fff} request type {type} status {status} length {msg.Length}")
-            ' Reset-connection bit (0x08): a pooled connection taken again; drop any open transaction.
-            ' 0x10 (reset but keep the transaction) needs nothing here.
-            If (status And 8) <> 0 Then Run1("ROLLBACK")
             Select Case type
                 Case 1 ' SQL batch: ALL_HEADERS, then the text
                     Dim skip = BitConverter.ToInt32(msg, 0)
                     Execute(Encoding.Unicode.GetString(msg, skip, msg.Length - skip), New List(Of Prm), False)
                 Case 3
                     Rpc(msg)
-                Case 14
-                    Transaction(msg)
                 Case 6 ' ATTENTION: everything already ran; acknowledge.
                     Dim t As New Tok
                     t.Done(&HFD, &H20, 0, 0)
@@ -74,32 +68,6 @@ Public Class Session
                     tds.Send(4, t.Bytes())
             End Select
         Loop
-    End Sub
-
-    ''' <summary>Transaction manager request: begin (5), commit (7), rollback (8).</summary>
-    Private Sub Transaction(msg As Byte())
-        Dim req = BitConverter.ToUInt16(msg, BitConverter.ToInt32(msg, 0))
-        Dim t As New Tok
-        Try
-            Dim sql = If(req = 5, "BEGIN", If(req = 7, "COMMIT", If(req = 8, "ROLLBACK", Nothing)))
-            If sql Is Nothing Then Throw New NotSupportedException("Transaction request " & req & " is not supported by the SQL Server stand-in.")
-            Run1(sql)
-            If req = 5 Then txId += 1
-            Dim e As New Tok ' ENVCHANGE 8 begin (new descriptor), 9 commit / 10 rollback (old descriptor)
-            e.B(If(req = 5, 8, If(req = 7, 9, 10)))
-            If req = 5 Then e.B(8) : e.Write(txId) : e.B(0) Else e.B(0) : e.B(8) : e.Write(txId)
-            t.Token(&HE3, e)
-            t.Done(&HFD, 0, 0, 0)
-        Catch ex As Exception
-            t.ErrorToken(ErrorText(ex)) : t.Done(&HFD, 2, 0, 0)
-        End Try
-        tds.Send(4, t.Bytes())
-    End Sub
-
-    Private Sub Run1(sql As String)
-        Using c As New NpgsqlCommand(sql, pg)
-            c.ExecuteNonQuery()
-        End Using
     End Sub
 
     ''' <summary>LOGIN7: packet size at 8, database name (offset, length) at 68; opens PostgreSQL.</summary>
@@ -281,7 +249,7 @@ Public Class Session
         Catch ex As Exception
             failed = True
             Console.Error.WriteLine("error: " & ex.Message & " in: " & sql)
-            t.ErrorToken(ErrorText(ex), ErrorNumber(ex))
+            t.ErrorToken(ErrorText(ex))
         End Try
         If rpc Then
             If Not failed Then t.B(&H79) : t.Write(0) ' RETURNSTATUS
@@ -305,18 +273,6 @@ Public Class Session
         Dim pe = TryCast(ex, PostgresException)
         If pe Is Nothing Then Return ex.Message
         Return pe.MessageText & If(String.IsNullOrEmpty(pe.Detail), "", " (" & pe.Detail & ")")
-    End Function
-
-    ' SQL Server's numbers for the errors callers may test for; 50000 otherwise.
-    Private Shared Function ErrorNumber(ex As Exception) As Integer
-        Select Case TryCast(ex, PostgresException)?.SqlState
-            Case "23505" : Return 2627 ' unique key
-            Case "23503" : Return 547  ' foreign key
-            Case "23502" : Return 515  ' NULL into NOT NULL
-            Case "42P01" : Return 208  ' invalid object name
-            Case "42703" : Return 207  ' invalid column name
-            Case Else : Return 50000
-        End Select
     End Function
 
     Private Shared Function CurCmd(st As String) As Integer

@@ -164,9 +164,9 @@ Public Class Tok
         B(id) : U16(status) : U16(curCmd) : Write(count)
     End Sub
 
-    Public Sub ErrorToken(message As String, Optional number As Integer = 50000)
+    Public Sub ErrorToken(message As String)
         Dim t As New Tok
-        t.Write(number) : t.B(1) : t.B(16)
+        t.Write(50000) : t.B(1) : t.B(16)
         t.USVar(If(message.Length > 4000, message.Substring(0, 4000), message))
         t.BVar("SqlServerStandIn") : t.BVar("") : t.Write(1)
         Token(&HAA, t)
