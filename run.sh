@@ -89,7 +89,8 @@ stop() {
 case "${1:-}" in
     test)
         install; build; stop; trap stop EXIT; start
-        mono ~/.nuget/packages/xunit.runner.console/2.9.3/tools/net462/xunit.console.exe tests/bin/Debug/net48/GARROLIXEvents.Tests.dll ;;
+        nuget=$(dotnet nuget locals global-packages -l | sed 's/^global-packages: //')
+        mono "$nuget/xunit.runner.console/2.9.3/tools/net462/xunit.console.exe" tests/bin/Debug/net48/GARROLIXEvents.Tests.dll ;;
     start) install; build; start ;;
     stop) stop ;;
     *) echo "usage: $0 test|start|stop" >&2; exit 2 ;;
