@@ -27,14 +27,15 @@ Public Class DatabaseTests
         Sql("INSERT INTO [InfoAccess].[STDNT_TERM_CODES] (TERM, TERM_BEGIN_DATE, TERM_END_DATE) VALUES (@p0, @p1, @p2);", code, first, last)
     End Sub
 
-    Private Function NewSeminar(slug As String, Optional active As Boolean = True, Optional sortIndex As Short = 1, Optional organizer As Integer = -1) As Short
-        Seminars.Save(New SeminarDTO With {.title = "Seminar " & slug, .shortTitle = slug.ToUpper(), .slug = slug,
+    Friend Shared Function NewSeminar(slug As String, Optional active As Boolean = True, Optional sortIndex As Short = 1, Optional organizer As Integer = -1) As Short
+        Dim service As New SeminarService()
+        service.Save(New SeminarDTO With {.title = "Seminar " & slug, .shortTitle = slug.ToUpper(), .slug = slug,
                       .isActive = active, .sortIndex = sortIndex, .organizer_user_id = organizer, .start_time = "14:30"})
-        Return Seminars.GetSeminar(slug).SeminarID
+        Return service.GetSeminar(slug).SeminarID
     End Function
 
-    Private Function NewEvent(seminarID As Short, start As Date, Optional title As String = "Talk", Optional cancelled As Boolean = False) As Integer
-        Return Events.SaveEvent(New SeminarEventDTO With {.seminarID = seminarID, .title = title, .presenter = "Ada",
+    Friend Shared Function NewEvent(seminarID As Short, start As Date, Optional title As String = "Talk", Optional cancelled As Boolean = False) As Integer
+        Return New SeminarEventService().SaveEvent(New SeminarEventDTO With {.seminarID = seminarID, .title = title, .presenter = "Ada",
                                 .startDate = start, .endDate = start.AddHours(1), .isCancelled = cancelled, .diffDay = False})
     End Function
 

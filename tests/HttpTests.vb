@@ -1,25 +1,14 @@
 Imports System.Net.Http
 Imports System.Text
-Imports GARROLIX.Events.Seminars.Services
+Imports GARROLIX.Events.Tests.DatabaseTests
 
-''' <summary>The site over HTTP, as run.sh starts it. Data is written through the project's services,
+''' <summary>The site over HTTP, as run.sh starts it. Data is written through the project's services (DatabaseTests' helpers),
 ''' in 2500 and with slugs of their own, away from other tests.</summary>
 Public Class HttpTests
 
     Private Shared ReadOnly Client As New HttpClient With {
         .BaseAddress = New Uri("http://127.0.0.1:" & If(Environment.GetEnvironmentVariable("EVENTS_PORT"), "8080") & "/")}
     Private Shared ReadOnly Day As Date = #1/1/2500#
-
-    Private Shared Function NewSeminar(slug As String) As Short
-        Dim service As New SeminarService()
-        service.Save(New SeminarDTO With {.title = "HTTP " & slug, .slug = slug, .sortIndex = 1})
-        Return service.GetSeminar(slug).SeminarID
-    End Function
-
-    Private Shared Function NewEvent(seminarID As Short, start As Date, title As String) As Integer
-        Return New SeminarEventService().SaveEvent(New SeminarEventDTO With {.seminarID = seminarID, .title = title,
-            .startDate = start.AddHours(15), .endDate = start.AddHours(16), .isCancelled = False, .uid = Guid.NewGuid()})
-    End Function
 
     Private Shared Function JsonDate(d As Date) As String
         Return """\/Date(" & CLng((d - New Date(1970, 1, 1)).TotalMilliseconds) & ")\/"""
@@ -36,7 +25,7 @@ Public Class HttpTests
     <Fact>
     Public Sub EventServiceGetByCount()
         Dim start = Day.AddDays(10)
-        Dim id = NewEvent(NewSeminar("httpfeed"), start, "Feed talk")
+        Dim id = NewEvent(NewSeminar("httpfeed"), start.AddHours(15), "Feed talk")
         Dim json = Post("EventService.svc/GetByCount", "{""startDate"":" & JsonDate(start) & ",""count"":5}")
         Assert.StartsWith("[{""__type"":""SeminarEventTodayDrabezo:#GARROLIX.Events""", json)
         Assert.Contains("""id"":""S" & id & """", json)
@@ -46,9 +35,9 @@ Public Class HttpTests
     <Fact>
     Public Sub SeminarEventServiceGetBySeminar()
         Dim seminarID = NewSeminar("httprange")
-        Dim inRange = NewEvent(seminarID, Day, "In range")
+        Dim inRange = NewEvent(seminarID, Day.AddHours(15), "In range")
         NewEvent(seminarID, Day.AddDays(3), "Later")
-        NewEvent(NewSeminar("httpother"), Day, "Other seminar")
+        NewEvent(NewSeminar("httpother"), Day.AddHours(15), "Other seminar")
         Dim json = Post("SeminarEventService.svc/GetBySeminar",
             "{""seminarID"":" & seminarID & ",""startDate"":" & JsonDate(Day) & ",""endDate"":" & JsonDate(Day.AddDays(1)) & "}")
         Assert.Equal(1, json.Split({"""EventID"":"}, StringSplitOptions.None).Length - 1)
