@@ -50,6 +50,16 @@ Public Class DatabaseTests
         Files.Save(file)
     End Sub
 
+    ''' <summary>What a client of the data contract gets back.</summary>
+    Private Shared Function RoundTrip(Of T)(value As T) As T
+        Dim serializer As New Runtime.Serialization.Json.DataContractJsonSerializer(GetType(T))
+        Using stream As New IO.MemoryStream
+            serializer.WriteObject(stream, value)
+            stream.Position = 0
+            Return CType(serializer.ReadObject(stream), T)
+        End Using
+    End Function
+
     Private Shared Function Ids(events As IEnumerable(Of SeminarEvent)) As Integer()
         Return events.Select(Function(e) e.EventID).ToArray()
     End Function
@@ -275,6 +285,7 @@ Public Class DatabaseTests
         Assert.Equal(-1, meta.eventID)
         Assert.Equal({"Agenda.pdf", "application/pdf", ".pdf"}, {meta.filename, meta.mime_type, meta.extension})
         Assert.Equal(1234, meta.file_size)
+        Assert.Equal(3, Files.Save(RoundTrip(New SeminarEventFileDTO With {.filename = "a.pdf", .data = {1, 2, 3}})).file_size)
     End Sub
 
     <Fact>
@@ -314,6 +325,7 @@ Public Class DatabaseTests
     Public Sub GetFileDataGivesTheStoredBytes()
         Dim meta = Upload("big.bin", 200000)
         Assert.Equal(Enumerable.Range(0, 200000).Select(Function(i) CByte(i Mod 256)).ToArray(), Files.GetFileData(meta.fileID).data)
+        Assert.Equal(200000, RoundTrip(Files.GetFileData(meta.fileID)).file_size)
     End Sub
 
     <Fact>

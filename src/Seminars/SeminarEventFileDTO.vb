@@ -58,7 +58,7 @@ Public Class SeminarEventFileDTO
 			End If
 		End Get
 		Private Set(value As String)
-			Throw New NotImplementedException
+			' Derived from filename, so the value that deserialization hands in is dropped.
 		End Set
 	End Property
 
@@ -72,7 +72,7 @@ Public Class SeminarEventFileDTO
 			End If
 		End Get
 		Private Set(value As Integer)
-			Throw New NotImplementedException
+			' Derived from data, so the value that deserialization hands in is dropped.
 		End Set
 	End Property
 #End Region

@@ -30,7 +30,7 @@ Public Class SeminarEventFileData
 			End If
 		End Get
 		Private Set(value As Integer)
-			Throw New NotImplementedException
+			' Derived from data, so the value that deserialization hands in is dropped.
 		End Set
 	End Property
 End Class
