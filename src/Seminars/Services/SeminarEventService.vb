@@ -173,22 +173,29 @@ Namespace Seminars.Services
 
             Dim evnt As SeminarEvent = Nothing
 
-            Using reader As IDataReader = command.ExecuteReader()
+            Try
+                Using reader As IDataReader = command.ExecuteReader()
 
-                Dim lastIndex As Integer = reader.GetOrdinal("fileID")
-                While reader.Read()
-                    If evnt Is Nothing OrElse evnt.EventID <> reader("eventID") Then
-                        evnt = eventMapper.Map(reader)
-                        results.Add(evnt)
-                    End If
+                    Dim lastIndex As Integer = reader.GetOrdinal("fileID")
+                    While reader.Read()
+                        If evnt Is Nothing OrElse evnt.EventID <> reader("eventID") Then
+                            ' Rows are ordered by start date alone, so another event's rows may come between.
+                            evnt = results.Find(Function(e) e.EventID = reader("eventID"))
+                            If evnt Is Nothing Then
+                                evnt = eventMapper.Map(reader)
+                                results.Add(evnt)
+                            End If
+                        End If
 
-                    If Not reader.IsDBNull(lastIndex) Then
+                        If Not reader.IsDBNull(lastIndex) Then
 
-                        evnt.Files.Add(fileMetaMapper.Map(reader))
-                    End If
-                End While
-            End Using
-            command.Connection.Close()
+                            evnt.Files.Add(fileMetaMapper.Map(reader))
+                        End If
+                    End While
+                End Using
+            Finally
+                command.Connection.Close()
+            End Try
             Return results
         End Function
 
