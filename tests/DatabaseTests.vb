@@ -324,8 +324,9 @@ Public Class DatabaseTests
     <Fact>
     Public Sub GetFileDataGivesTheStoredBytes()
         Dim meta = Upload("big.bin", 200000)
-        Assert.Equal(Enumerable.Range(0, 200000).Select(Function(i) CByte(i Mod 256)).ToArray(), Files.GetFileData(meta.fileID).data)
-        Assert.Equal(200000, RoundTrip(Files.GetFileData(meta.fileID)).file_size)
+        Dim stored = Files.GetFileData(meta.fileID)
+        Assert.Equal(Enumerable.Range(0, 200000).Select(Function(i) CByte(i Mod 256)).ToArray(), stored.data)
+        Assert.Equal(200000, RoundTrip(stored).file_size)
     End Sub
 
     <Fact>

@@ -179,7 +179,7 @@ Namespace Seminars.Services
                     Dim lastIndex As Integer = reader.GetOrdinal("fileID")
                     While reader.Read()
                         If evnt Is Nothing OrElse evnt.EventID <> reader("eventID") Then
-                            ' Rows are ordered by start date alone, so another event's rows may come between.
+                            ' No query orders by eventID, so another event's rows may come between.
                             evnt = results.Find(Function(e) e.EventID = reader("eventID"))
                             If evnt Is Nothing Then
                                 evnt = eventMapper.Map(reader)
