@@ -27,20 +27,15 @@ Public Class EventService
     Private m_deptevents As DeptEventService = New DeptEventService()
 
     Public Function GetByCount(startDate As Date, count As Short) As IList(Of TodayDrabezoEvent) Implements IEventService.GetByCount
-        Dim seminarevents As IEnumerable(Of TodayDrabezoEvent) = Nothing
-        Dim deptevents As IEnumerable(Of TodayDrabezoEvent) = Nothing
-
-        seminarevents = m_seminarevents.GetTodayEvents(startDate, count)
-        deptevents = m_deptevents.GetTodayEvents(startDate, count)
+        Dim seminarevents As IEnumerable(Of TodayDrabezoEvent) = m_seminarevents.GetTodayEvents(startDate, count)
+        Dim deptevents As IEnumerable(Of TodayDrabezoEvent) = m_deptevents.GetTodayEvents(startDate, count)
         Return seminarevents.Concat(deptevents).OrderBy(Function(o) o.startDate).Take(count).ToList()
 
     End Function
 
     <Obsolete("Still used?")>
     Public Function GetByDate(ByVal startDate As DateTime, ByVal endDate As DateTime) As IList(Of TodayDrabezoEvent) Implements IEventService.GetByDate
-        Dim seminarevents As IEnumerable(Of TodayDrabezoEvent) = Nothing
-
-        seminarevents = New TodayDrabezoEventCollection(m_seminarevents.GetByDate(startDate, endDate))
+        Dim seminarevents As IEnumerable(Of TodayDrabezoEvent) = New TodayDrabezoEventCollection(m_seminarevents.GetByDate(startDate, endDate))
         If seminarevents Is Nothing Then Return New List(Of TodayDrabezoEvent)
         Return seminarevents.OrderBy(Function(o) o.startDate).ToList()
     End Function

@@ -36,14 +36,11 @@ Public Class SeminarEventTodayDrabezo
     Public Overrides Property subtitle() As String
         Get
             'IF there is no title, then this subtitle is handled by title.
-            Dim s As String = String.Empty
             If (Not String.IsNullOrEmpty(Me.SeminarEvent.Title)) And (Not String.IsNullOrEmpty(Me.SeminarEvent.Presenter)) Then
-                s = Me.SeminarEvent.Presenter & If(Me.SeminarEvent.IsJobMarket, " (JMC)", "") & If(String.IsNullOrEmpty(Me.SeminarEvent.PresenterInstitution), "", ", " & Me.SeminarEvent.PresenterInstitution)
-                Return s
+                Return Me.SeminarEvent.Presenter & If(Me.SeminarEvent.IsJobMarket, " (JMC)", "") & If(String.IsNullOrEmpty(Me.SeminarEvent.PresenterInstitution), "", ", " & Me.SeminarEvent.PresenterInstitution)
             End If
 
-            s = Me.SeminarEvent.SeminarTitle & If(Me.SeminarEvent.IsJobMarket, " - Job Market Talk", "")
-            Return s
+            Return Me.SeminarEvent.SeminarTitle & If(Me.SeminarEvent.IsJobMarket, " - Job Market Talk", "")
         End Get
         Protected Set(value As String)
         End Set

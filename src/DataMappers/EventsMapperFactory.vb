@@ -158,9 +158,8 @@ Friend Class DeptEventMapper
 			If Not reader.IsDBNull(m_ordinal_sub_descr) Then .SubCategory = reader.GetString(m_ordinal_sub_descr)
 			If Not reader.IsDBNull(m_ordinal_cate_sort_index) Then .CategorySortIndex = reader.GetInt16(m_ordinal_cate_sort_index)
 			If Not reader.IsDBNull(m_ordinal_sub_sort_index) Then .SubCategorySortIndex = reader.GetInt16(m_ordinal_sub_sort_index)
-			' A null photo_id skips this line and leaves PhotoID at its default. A present value
-			' is wrapped as Nullable(Of Integer).
-			If Not reader.IsDBNull(m_ordinal_photo_id) Then .PhotoID = CType(reader.GetInt32(m_ordinal_photo_id), System.Nullable(Of Integer))
+			' A null photo_id skips this line and leaves PhotoID at its default.
+			If Not reader.IsDBNull(m_ordinal_photo_id) Then .PhotoID = reader.GetInt32(m_ordinal_photo_id)
 		End With
 
 		Return obj

@@ -1,5 +1,4 @@
 Imports System.Web
-Imports System.Runtime
 
 Namespace Seminars.Handlers
 Public Class SeminarFileUpload
