@@ -24,7 +24,7 @@ Namespace Seminars.Services
         Private m_mapperFactory As IDataMapperFactory
         Private dao As DBDao = New DaoEvents()
 
-        Private ReadOnly Property SeminarDTOPersister() As SeminarEventDTOPersister
+        Private ReadOnly Property SeminarEventDTOPersister() As SeminarEventDTOPersister
             Get
                 Return m_persister
             End Get
@@ -176,7 +176,7 @@ Namespace Seminars.Services
             Try
                 Using reader As IDataReader = command.ExecuteReader()
 
-                    Dim lastIndex As Integer = reader.GetOrdinal("fileID")
+                    Dim fileIDOrdinal As Integer = reader.GetOrdinal("fileID")
                     While reader.Read()
                         If evnt Is Nothing OrElse evnt.EventID <> reader("eventID") Then
                             ' No query orders by eventID, so another event's rows may come between.
@@ -187,7 +187,7 @@ Namespace Seminars.Services
                             End If
                         End If
 
-                        If Not reader.IsDBNull(lastIndex) Then
+                        If Not reader.IsDBNull(fileIDOrdinal) Then
 
                             evnt.Files.Add(fileMetaMapper.Map(reader))
                         End If
