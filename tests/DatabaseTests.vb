@@ -1,7 +1,7 @@
 Imports GARROLIX.Events.Seminars.Services
 
 ''' <summary>
-''' The database jobs, through the services as the program creates them, against the SQL Server
+''' What the services read and write, with the services as the program creates them, against the SQL Server
 ''' stand-in. Each test keeps to its own year and slugs, so that the tests share one database.
 ''' </summary>
 <Collection("database")>
@@ -68,7 +68,7 @@ Public Class DatabaseTests
 
     <Fact>
     Public Sub FeedMergesSeminarAndDeptEventsByStartAndCutsToCount()
-        Dim sem = NewSeminar("job01")
+        Dim sem = NewSeminar("feedcount")
         Dim late = NewEvent(sem, #3/2/2199 10:00#)
         NewEvent(sem, #3/1/2199 09:00#, "Skipped", cancelled:=True)
         Sql("INSERT INTO [DeptEvents].[events] (summary, descr_text, descr_html, dt_start, dt_end, location) VALUES (@p0, 'text', '<p>html</p>', @p1, @p2, 'Hall');", "Open house", #3/1/2199 12:00#, #3/1/2199 13:00#)
@@ -85,7 +85,7 @@ Public Class DatabaseTests
 
     <Fact>
     Public Sub FeedByDateHoldsTheSeminarEventsInRange()
-        Dim sem = NewSeminar("job02")
+        Dim sem = NewSeminar("feedbydate")
         Dim inRange = NewEvent(sem, #5/2/2102 10:00#, "Growth")
         NewEvent(sem, #7/1/2102 10:00#)
 
@@ -99,7 +99,7 @@ Public Class DatabaseTests
 
     <Fact>
     Public Sub SaveEventInsertsANewEventAndUpdatesAnExistingOne()
-        Dim dto As New SeminarEventDTO With {.seminarID = NewSeminar("job03"), .title = "First", .startDate = #1/3/2103 10:00#, .endDate = #1/3/2103 11:00#}
+        Dim dto As New SeminarEventDTO With {.seminarID = NewSeminar("saveevent"), .title = "First", .startDate = #1/3/2103 10:00#, .endDate = #1/3/2103 11:00#}
         Dim id = Events.SaveEvent(dto)
         Assert.True(id > 0)
 
@@ -112,22 +112,22 @@ Public Class DatabaseTests
 
     <Fact>
     Public Sub DeleteEventRemovesIt()
-        Dim id = NewEvent(NewSeminar("job04"), #1/1/2104#)
+        Dim id = NewEvent(NewSeminar("deleteevent"), #1/1/2104#)
         Events.DeleteEvent(id)
         Assert.Null(Events.GetDTO(id))
     End Sub
 
     <Fact>
     Public Sub GetEventCarriesSeminarFieldsAndFiles()
-        Dim id = NewEvent(NewSeminar("job05"), #1/5/2105 15:00#, "Trade")
+        Dim id = NewEvent(NewSeminar("getevent"), #1/5/2105 15:00#, "Trade")
         Attach(Upload("paper.pdf", 300), id, "Paper")
         Attach(Upload("slides.pdf"), id, "Slides")
 
         Dim sEvent = Events.GetEvent(id)
 
         Assert.Equal("Trade", sEvent.Title)
-        Assert.Equal("Seminar job05", sEvent.SeminarTitle)
-        Assert.Equal("job05", sEvent.SeminarSlug)
+        Assert.Equal("Seminar getevent", sEvent.SeminarTitle)
+        Assert.Equal("getevent", sEvent.SeminarSlug)
         Assert.Equal(#1/5/2105 15:00#, sEvent.StartDate)
         Assert.Equal({"Paper", "Slides"}, sEvent.Files.Select(Function(f) f.link_text).OrderBy(Function(t) t).ToArray())
         Assert.Equal(300, sEvent.Files.Single(Function(f) f.link_text = "Paper").file_size)
@@ -136,15 +136,15 @@ Public Class DatabaseTests
 
     <Fact>
     Public Sub GetByDateKeepsToActiveSeminars()
-        Dim active = NewEvent(NewSeminar("job06"), #2/1/2106#)
-        NewEvent(NewSeminar("job06off", active:=False), #2/1/2106#)
+        Dim active = NewEvent(NewSeminar("bydate"), #2/1/2106#)
+        NewEvent(NewSeminar("bydateoff", active:=False), #2/1/2106#)
         Assert.Equal({active}, Ids(Events.GetByDate(#1/1/2106#, #12/31/2106#)))
     End Sub
 
     <Fact>
     Public Sub GetByTermTakesTheTermsDates()
         Term("A107", #1/1/2107#, #6/30/2107#)
-        Dim sem = NewSeminar("job07")
+        Dim sem = NewSeminar("byterm")
         Dim inTerm = NewEvent(sem, #2/1/2107#)
         NewEvent(sem, #8/1/2107#)
         Assert.Equal({inTerm}, Ids(Events.GetByTerm("A107")))
@@ -153,8 +153,8 @@ Public Class DatabaseTests
     <Fact>
     Public Sub GetTermByDateOrdersBySeminarThenStart()
         Term("A108", #1/1/2108#, #6/30/2108#)
-        Dim second = NewSeminar("job08b", sortIndex:=2)
-        Dim first = NewSeminar("job08a", sortIndex:=1)
+        Dim second = NewSeminar("termbydateb", sortIndex:=2)
+        Dim first = NewSeminar("termbydatea", sortIndex:=1)
         Dim b = NewEvent(second, #2/1/2108#)
         Dim a2 = NewEvent(first, #3/1/2108#)
         Dim a1 = NewEvent(first, #2/15/2108#)
@@ -164,24 +164,24 @@ Public Class DatabaseTests
 
     <Fact>
     Public Sub GetBySeminarKeepsToThatSeminar()
-        Dim sem = NewSeminar("job09")
+        Dim sem = NewSeminar("byseminar")
         Dim mine = NewEvent(sem, #2/1/2109#)
-        NewEvent(NewSeminar("job09other"), #2/1/2109#)
+        NewEvent(NewSeminar("byseminarother"), #2/1/2109#)
         Assert.Equal({mine}, Ids(Events.GetBySeminar(sem, #1/1/2109#, #12/31/2109#)))
     End Sub
 
     <Fact>
     Public Sub GetBySeminarByTermBySlugWithDateOrTermCode()
         Term("A110", #1/1/2110#, #6/30/2110#)
-        Dim mine = NewEvent(NewSeminar("job10"), #2/1/2110#)
-        NewEvent(NewSeminar("job10other"), #2/1/2110#)
-        Assert.Equal({mine}, Ids(Events.GetBySeminarByTerm("job10", #3/1/2110#)))
-        Assert.Equal({mine}, Ids(Events.GetBySeminarByTerm("job10", "A110")))
+        Dim mine = NewEvent(NewSeminar("slugterm"), #2/1/2110#)
+        NewEvent(NewSeminar("slugtermother"), #2/1/2110#)
+        Assert.Equal({mine}, Ids(Events.GetBySeminarByTerm("slugterm", #3/1/2110#)))
+        Assert.Equal({mine}, Ids(Events.GetBySeminarByTerm("slugterm", "A110")))
     End Sub
 
     <Fact>
     Public Sub GetTodayEventsSkipsCancelledAndCutsToCount()
-        Dim sem = NewSeminar("job11")
+        Dim sem = NewSeminar("today")
         NewEvent(sem, #1/1/2198 10:00#, cancelled:=True)
         Dim first = NewEvent(sem, #1/2/2198#)
         Dim second = NewEvent(sem, #1/3/2198#)
@@ -191,17 +191,17 @@ Public Class DatabaseTests
 
     <Fact>
     Public Sub GetNextEventSkipsCancelledOrIsNothing()
-        Dim sem = NewSeminar("job12")
+        Dim sem = NewSeminar("nextevent")
         NewEvent(sem, #1/10/2112#, cancelled:=True)
         Dim nextOne = NewEvent(sem, #1/20/2112 16:00#)
-        Assert.Equal(nextOne, Events.GetNextEvent("job12", #1/5/2112#).EventID)
-        Assert.Equal(nextOne, Events.GetNextEvent("job12", #1/20/2112 18:00#).EventID)
-        Assert.Null(Events.GetNextEvent("job12", #1/21/2112#))
+        Assert.Equal(nextOne, Events.GetNextEvent("nextevent", #1/5/2112#).EventID)
+        Assert.Equal(nextOne, Events.GetNextEvent("nextevent", #1/20/2112 18:00#).EventID)
+        Assert.Null(Events.GetNextEvent("nextevent", #1/21/2112#))
     End Sub
 
     <Fact>
     Public Sub GetDTOReadsTheStoredRow()
-        Dim dto As New SeminarEventDTO With {.seminarID = NewSeminar("job13"), .title = "Labor", .presenter_institution = "MIT",
+        Dim dto As New SeminarEventDTO With {.seminarID = NewSeminar("eventdto"), .title = "Labor", .presenter_institution = "MIT",
             .startDate = #1/13/2113 10:00#, .endDate = #1/13/2113 11:00#, .isCancelled = False, .is_job_market = True,
             .uid = Guid.NewGuid(), .sequence = 2, .photo_id = 44}
         Dim stored = Events.GetDTO(Events.SaveEvent(dto))
@@ -219,7 +219,7 @@ Public Class DatabaseTests
 
     <Fact>
     Public Sub SaveInsertsANewSeminarAndUpdatesAnExistingOne()
-        Dim id = NewSeminar("job14")
+        Dim id = NewSeminar("saveseminar")
         Dim dto = Seminars.GetDTO(id)
         Assert.Equal("14:30:00", dto.start_time)
         Assert.Equal("", dto.end_time)
@@ -230,13 +230,13 @@ Public Class DatabaseTests
 
         dto = Seminars.GetDTO(id)
         Assert.Equal({"Renamed", "16:00:00"}, {dto.title, dto.end_time})
-        Assert.Equal(1, Seminars.GetAllSeminars().Where(Function(s) s.Slug = "job14").Count())
+        Assert.Equal(1, Seminars.GetAllSeminars().Where(Function(s) s.Slug = "saveseminar").Count())
     End Sub
 
     <Fact>
     Public Sub GetDTOReadsTheSeminarRow()
-        Dim dto = Seminars.GetDTO(NewSeminar("job15", sortIndex:=7))
-        Assert.Equal({"job15", "JOB15"}, {dto.slug, dto.shortTitle})
+        Dim dto = Seminars.GetDTO(NewSeminar("seminardto", sortIndex:=7))
+        Assert.Equal({"seminardto", "SEMINARDTO"}, {dto.slug, dto.shortTitle})
         Assert.Equal(7S, dto.sortIndex)
         Assert.Null(Seminars.GetDTO(-3))
     End Sub
@@ -244,36 +244,36 @@ Public Class DatabaseTests
     <Fact>
     Public Sub GetSeminarByIdOrSlugCarriesTheOrganizer()
         Sql("INSERT INTO [Seminars].[organizers] (user_id, first_name, last_name, mail, office_phone) VALUES (@p0, 'Grace', 'Hopper', 'gh@example.org', '555-0100');", 1601)
-        Dim id = NewSeminar("job16", organizer:=1601)
+        Dim id = NewSeminar("organizer", organizer:=1601)
 
         Dim byId = Seminars.GetSeminar(id)
         Assert.Equal({"Grace", "Hopper", "gh@example.org", "555-0100"}, {byId.OrganizerFirstName, byId.OrganizerLastName, byId.OrganizerMail, byId.OrganizerOfficePhone})
         Assert.Equal(New TimeSpan(14, 30, 0), byId.DefaultStartTime)
-        Assert.Equal("Seminar job16", Seminars.GetSeminar("job16").Title)
-        Assert.Equal("", Seminars.GetSeminar(NewSeminar("job16none")).OrganizerMail)
+        Assert.Equal("Seminar organizer", Seminars.GetSeminar("organizer").Title)
+        Assert.Equal("", Seminars.GetSeminar(NewSeminar("noorganizer")).OrganizerMail)
     End Sub
 
     <Fact>
     Public Sub GetActiveSeminarsLeavesOutInactiveOnes()
-        NewSeminar("job17")
-        NewSeminar("job17off", active:=False)
+        NewSeminar("active")
+        NewSeminar("activeoff", active:=False)
         Dim slugs = Seminars.GetActiveSeminars().Select(Function(s) s.Slug).ToList()
-        Assert.Contains("job17", slugs)
-        Assert.DoesNotContain("job17off", slugs)
+        Assert.Contains("active", slugs)
+        Assert.DoesNotContain("activeoff", slugs)
     End Sub
 
     <Fact>
     Public Sub GetSeminarsInTermHoldsThoseWithAnEventInTheTerm()
         Term("A118", #1/1/2118#, #6/30/2118#)
-        NewEvent(NewSeminar("job18"), #2/1/2118#)
-        NewEvent(NewSeminar("job18later"), #8/1/2118#)
-        Assert.Equal({"job18"}, Seminars.GetSeminarsInTerm("A118").Select(Function(s) s.Slug).ToArray())
+        NewEvent(NewSeminar("interm"), #2/1/2118#)
+        NewEvent(NewSeminar("intermlater"), #8/1/2118#)
+        Assert.Equal({"interm"}, Seminars.GetSeminarsInTerm("A118").Select(Function(s) s.Slug).ToArray())
     End Sub
 
     <Fact>
     Public Sub GetAllSeminarsHoldsInactiveOnesToo()
-        NewSeminar("job19off", active:=False)
-        Assert.Contains("job19off", Seminars.GetAllSeminars().Select(Function(s) s.Slug))
+        NewSeminar("allinactive", active:=False)
+        Assert.Contains("allinactive", Seminars.GetAllSeminars().Select(Function(s) s.Slug))
     End Sub
 
     ' SeminarEventFileService
@@ -290,7 +290,7 @@ Public Class DatabaseTests
 
     <Fact>
     Public Sub SaveMetadataAttachesTheFileWithItsLinkText()
-        Dim id = NewEvent(NewSeminar("job21"), #1/1/2121#)
+        Dim id = NewEvent(NewSeminar("attach"), #1/1/2121#)
         Dim meta = Upload("a.pdf")
         Attach(meta, id, "Agenda")
         Dim stored = Files.GetMetadataDTO(meta.fileID)
@@ -300,14 +300,14 @@ Public Class DatabaseTests
 
     <Fact>
     Public Sub SaveFileListMakesTheEventsFilesExactlyTheListed()
-        Dim id = NewEvent(NewSeminar("job22"), #1/1/2122#)
+        Dim id = NewEvent(NewSeminar("filelist"), #1/1/2122#)
         Dim dropped = Upload("a.pdf")
         Dim kept = Upload("b.pdf")
         Attach(dropped, id, "A")
         Attach(kept, id, "B")
         Dim added = Upload("c.pdf")
         Dim elsewhere = Upload("d.pdf")
-        Attach(elsewhere, NewEvent(NewSeminar("job22other"), #1/1/2122#), "D")
+        Attach(elsewhere, NewEvent(NewSeminar("filelistother"), #1/1/2122#), "D")
 
         Files.Save(New SeminarEventFileListDTO(id, New List(Of SeminarEventFileInfoDTO) From {
             New SeminarEventFileInfoDTO With {.fileID = kept.fileID, .link_text = "B2"},
@@ -337,7 +337,7 @@ Public Class DatabaseTests
 
     <Fact>
     Public Sub GetMetadataByEventListsItsFiles()
-        Dim id = NewEvent(NewSeminar("job25"), #1/1/2125#)
+        Dim id = NewEvent(NewSeminar("eventfiles"), #1/1/2125#)
         Attach(Upload("one.pdf"), id, "One")
         Upload("loose.pdf")
         Assert.Equal({"one.pdf"}, Files.GetMetadataByEvent(id).Select(Function(f) f.filename).ToArray())
@@ -348,7 +348,7 @@ Public Class DatabaseTests
         Dim oldLoose = Upload("old.pdf")
         Dim recentLoose = Upload("new.pdf")
         Dim oldAttached = Upload("kept.pdf")
-        Attach(oldAttached, NewEvent(NewSeminar("job26"), #1/1/2126#), "Kept")
+        Attach(oldAttached, NewEvent(NewSeminar("maintenance"), #1/1/2126#), "Kept")
         Sql("UPDATE [Seminars].[files] SET tm_add = @p0 WHERE fileID IN (@p1, @p2);", Date.UtcNow.AddDays(-6), oldLoose.fileID, oldAttached.fileID)
         Sql("UPDATE [Seminars].[files] SET tm_add = @p0 WHERE fileID = @p1;", Date.UtcNow.AddDays(-3), recentLoose.fileID)
 

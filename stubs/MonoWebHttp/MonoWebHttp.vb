@@ -1,5 +1,5 @@
 ' MonoWebHttp: a fix for Mono 6.8's WCF webHttp. Mono's WCF is part of the host here (not of this
-' project) and stops the services' jobs; web.config's <monoWebHttp/> endpoint behavior changes only:
+' project) and keeps the services from working; web.config's <monoWebHttp/> endpoint behavior changes only:
 '  1. wrapped requests: Mono's formatter reads only the first parameter (two or more answer an empty
 '     200); WrappedJsonRequestFormatter reads each part of the JSON object body by name (a part it
 '     can't read is answered with a fault: any other exception of a formatter ends the process);
